@@ -216,7 +216,7 @@ namespace tstopc_cs
       tom.Opcsrv.opcsrv_setval("r_f64", ref val, (ushort)tom.Quality.QUALITY_GOOD, 0);
 
       // all default user group
-      string sdate = System.DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss");
+      string sdate = System.DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
       // Local time text, not derived from t, so it can differ from the numeric tags around a
       // second boundary.
       val = sdate;

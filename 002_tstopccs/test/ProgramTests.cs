@@ -95,11 +95,16 @@ namespace tstopc_cs.Tests
     [Fact]
     public void ServeStartsTheTagsAndReportsATakenPort()
     {
+      // Etc/GMT-N is N hours ahead of UTC; the zone puts the server at 18:xx, in the evening.
+      int offset = (30 - DateTime.UtcNow.Hour) % 24 - 12;
+      Environment.SetEnvironmentVariable("TZ", "Etc/GMT" + (-offset).ToString("+0;-0"));
       using Process p = Start("");
+      Environment.SetEnvironmentVariable("TZ", null);
       try
       {
         Assert.Equal("press 'Q' to quit...", p.StandardOutput.ReadLine());
         Value("factory2.device2.r_f32");
+        Assert.Contains(Value("r_str").Substring(11, 2), new[] { "18", "19" });
         Assert.Matches("^press 'Q' to quit...\nopcsrv_start error [1-9][0-9]*\nany key to exit...\n$", Run(""));
       }
       finally
