@@ -18,7 +18,7 @@ namespace tstopc_cs.Tests
       Environment.SetEnvironmentVariable("OPCSRV_REG", Reg);
     }
 
-    private static Process Start(string args)
+    private static Process Start(string args, string? tz = null)
     {
       ProcessStartInfo psi = new ProcessStartInfo("dotnet", "tstopccs.dll " + args)
       {
@@ -26,6 +26,10 @@ namespace tstopc_cs.Tests
         RedirectStandardInput = true,
         RedirectStandardOutput = true,
       };
+      if (tz != null)
+      {
+        psi.Environment["TZ"] = tz;
+      }
       return Process.Start(psi)!;
     }
 
@@ -97,9 +101,7 @@ namespace tstopc_cs.Tests
     {
       // Etc/GMT-N is N hours ahead of UTC; the zone puts the server at 18:xx, in the evening.
       int offset = (30 - DateTime.UtcNow.Hour) % 24 - 12;
-      Environment.SetEnvironmentVariable("TZ", "Etc/GMT" + (-offset).ToString("+0;-0"));
-      using Process p = Start("");
-      Environment.SetEnvironmentVariable("TZ", null);
+      using Process p = Start("", "Etc/GMT" + (-offset).ToString("+0;-0"));
       try
       {
         Assert.Equal("press 'Q' to quit...", p.StandardOutput.ReadLine());

@@ -149,12 +149,16 @@ namespace tom
               return value;
             }
             string hex = (string)value;
+            if (hex.Length % 2 != 0)
+            {
+              return null;
+            }
             byte[] b = new byte[hex.Length / 2];
             for (int i = 0; i < b.Length; i++)
             {
               b[i] = byte.Parse(hex.Substring(2 * i, 2), NumberStyles.HexNumber);
             }
-            return hex.Length % 2 == 0 ? b : null;
+            return b;
         }
       }
       catch (Exception e) when (e is FormatException || e is InvalidCastException || e is OverflowException)
