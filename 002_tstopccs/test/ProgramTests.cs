@@ -18,7 +18,7 @@ namespace tstopc_cs.Tests
       Environment.SetEnvironmentVariable("OPCSRV_REG", Reg);
     }
 
-    private static Process Start(string args, string? tz = null)
+    private static Process Start(string args, string tz = null)
     {
       ProcessStartInfo psi = new ProcessStartInfo("dotnet", "tstopccs.dll " + args)
       {
