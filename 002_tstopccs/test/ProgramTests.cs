@@ -112,6 +112,7 @@ namespace tstopc_cs.Tests
       finally
       {
         p.Kill();
+        p.WaitForExit();
       }
     }
 
