@@ -178,7 +178,7 @@ namespace tstopc_cs
     {
       // The same boxed variable is reassigned for each type. Each opcsrv_setval call must follow
       // the assignment whose type matches that tag.
-      object val = new object();
+      object val;
 
       // all default user group
       val = (int)(t % 10000);
